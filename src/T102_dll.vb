@@ -122,6 +122,7 @@ Public Class T102_dll
                 COMM.Handshake = m_Handshake                                'Set the Handshake
                 COMM.ReadTimeout = 500                      'Set the Timeout
                 COMM.WriteTimeout = 500                     'Set the WriteTimeout!
+                RemoveHandler COMM.DataReceived, AddressOf DataReceivedHandler
                 AddHandler COMM.DataReceived, AddressOf DataReceivedHandler
                 COMM.Open()
                 ' Fixed frames carry the same kind of checksum: 16+00+07+FF+05 = 0x121, hence the
@@ -381,9 +382,15 @@ Public Class T102_dll
     Private Sub DataReceivedHandler(sender As Object, e As SerialDataReceivedEventArgs)
         ' SerialPort raises this on a secondary thread, once per chunk of arrived bytes, not
         ' necessarily once per frame.
-        Dim bytes As Integer = COMM.BytesToRead
-        comBuffer = New Byte(bytes - 1) {}
-        COMM.Read(comBuffer, 0, bytes)
+        ' A chunk that arrives while Disconnect closes the port is dropped, and nothing is sent
+        ' after it, so the polling ends with the port.
+        Try
+            Dim bytes As Integer = COMM.BytesToRead
+            comBuffer = New Byte(bytes - 1) {}
+            COMM.Read(comBuffer, 0, bytes)
+        Catch ex As Exception
+            Exit Sub
+        End Try
         If comBuffer.Length >= 7 Then
             Dim bcc, ini, fin, suma, contador As Integer
             Dim penultimo, ultimo As Integer
