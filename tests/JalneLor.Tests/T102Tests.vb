@@ -98,7 +98,7 @@ Public Class T102Tests
     End Sub
 
     <Fact>
-    Sub ReconnectingWhileTheBoardAnswersKeepsOnePolling()
+    Sub ReconnectingWhileTheBoardAnswersKeepsThePolling()
         Connect("10100001")
         Assert.True(WaitFor(Function() T102.ReadInput_1()))
         For i = 1 To 20
