@@ -361,9 +361,10 @@ Public Class T102_dll
         Else
             BccInvertido = "0" + BccInvertido
         End If
-        ' The frame is rebuilt from Cabecera and the current outputs, so Data only supplies the
-        ' sum. With all outputs off the sum is 0x126, giving "0126" and a 15-byte frame.
-        Return Cabecera + Out1 + Out2 + Out3 + Out4 + Out5 + Out6 + Out7 + Out8 + BccInvertido
+        ' The sum takes the place of the two placeholder bytes at the end of Data, so an output
+        ' changed meanwhile waits for the next frame. With all outputs off the sum is 0x126, giving
+        ' "0126" and a 15-byte frame.
+        Return Data.Substring(0, Data.Length - 4) + BccInvertido
     End Function
     'Funcion para enviar comandos al Modulo T102
     Private Sub DataSend(ByRef Data As String)
@@ -401,9 +402,9 @@ Public Class T102_dll
             suma = comBuffer.Length
             penultimo = comBuffer(bcc - 1)
             ultimo = comBuffer(suma - 1)
-            bcc = penultimo + ultimo
+            bcc = penultimo * 256 + ultimo
             ' A frame is accepted only when the sum of all bytes but the last two equals those two
-            ' bytes added together. Anything shorter than 7 bytes is dropped.
+            ' bytes, high byte first. Anything shorter than 7 bytes is dropped.
             For i As Integer = fin To ini - 1
                 contador = contador + comBuffer(i)
             Next
