@@ -393,22 +393,17 @@ Public Class T102_dll
             Exit Sub
         End Try
         If comBuffer.Length >= 7 Then
-            Dim bcc, ini, fin, suma, contador As Integer
+            Dim bcc, suma As Integer
             Dim penultimo, ultimo As Integer
-            contador = 0
-            ini = comBuffer.Length - 2
-            fin = 0
-            bcc = comBuffer.Length - 1
-            suma = comBuffer.Length
-            penultimo = comBuffer(bcc - 1)
-            ultimo = comBuffer(suma - 1)
+            penultimo = comBuffer(comBuffer.Length - 2)
+            ultimo = comBuffer(comBuffer.Length - 1)
             bcc = penultimo * 256 + ultimo
             ' A frame is accepted only when the sum of all bytes but the last two equals those two
             ' bytes, high byte first. Anything shorter than 7 bytes is dropped.
-            For i As Integer = fin To ini - 1
-                contador = contador + comBuffer(i)
+            For i As Integer = 0 To comBuffer.Length - 3
+                suma = suma + comBuffer(i)
             Next
-            If bcc = contador Then
+            If bcc = suma Then
                 UpdateControls(ByteToHex(comBuffer))
             Else
                 'do nothing
