@@ -317,13 +317,12 @@ Public Class T102_dll
     Private Function HexToByte(ByVal msg As String) As Byte()
         'Remueve Espacios libres
         If msg.Length Mod 2 = 0 Then
-            _msg = msg
             _msg = msg.Replace(" ", "")
 
             'crear un buffer de bytes del string
             Dim comBuffer As Byte() = New Byte(_msg.Length / 2 - 1) {}
             For i As Integer = 0 To _msg.Length - 1 Step 2
-                comBuffer(i / 2) = CByte(Convert.ToByte(_msg.Substring(i, 2), 16))
+                comBuffer(i / 2) = Convert.ToByte(_msg.Substring(i, 2), 16)
             Next
             'retornar por funcion
             Return comBuffer
@@ -364,7 +363,7 @@ Public Class T102_dll
         ' The sum takes the place of the two placeholder bytes at the end of Data, so an output
         ' changed meanwhile waits for the next frame. With all outputs off the sum is 0x126, giving
         ' "0126" and a 15-byte frame.
-        Return Data.Substring(0, Data.Length - 4) + BccInvertido
+        Return Data.Substring(0, Data.Length - BccFinal.Length) + BccInvertido
     End Function
     'Funcion para enviar comandos al Modulo T102
     Private Sub DataSend(ByRef Data As String)
@@ -372,9 +371,7 @@ Public Class T102_dll
         ' success once Open has worked.
         Try
             Dim ArraydeBytes = HexToByte(Data)
-            Dim offset As Integer = 0
-            Dim lng As Integer = ArraydeBytes.Length
-            COMM.Write(ArraydeBytes, offset, lng)
+            COMM.Write(ArraydeBytes, 0, ArraydeBytes.Length)
         Catch ex As Exception
             'do nothing;
         End Try
