@@ -114,7 +114,7 @@ Public Class T102Tests
     <Fact>
     Sub AWrongModelIsShownAndItsInputsIgnored()
         Dim shown As New IO.StringWriter
-        Dim console0 = Console.Out
+        Dim savedOut = Console.Out
         Console.SetOut(shown)
         Try
             Connect("11111111 13")
@@ -122,7 +122,7 @@ Public Class T102Tests
             Assert.Contains("Model error!!!", shown.ToString())
             Assert.Equal(New Boolean(7) {}, Inputs())
         Finally
-            Console.SetOut(console0)
+            Console.SetOut(savedOut)
         End Try
     End Sub
 End Class
